@@ -155,7 +155,7 @@ Public Class HSPI
         Dim sDll, sBackup, sSuffix, sVersion As String
         Try
             Util.hs.WriteLog("MCSSPRINKLERSP", "Rename Path=" & sPath)
-            sDll = sPath & "MCSSPRINKLERS_2009.dll"
+            sDll = sPath & "mcsSprinklers_2009.dll"
             sVersion = FileVersionInfo.GetVersionInfo(sDll).FileVersion
             sBackup = ""
             bLoop = True
@@ -574,7 +574,7 @@ Public Class HSPI
     End Function
 
     Public Function GetEventEnumerator() As Object
-        Return GetEventEnumerator()
+        Return Util.hs.GetEventEnumerator()
     End Function
 
     Public Sub SendEmail(ByVal sTo As Object, ByVal sFrom As Object, ByVal sSubject As Object, ByVal sBody As Object, ByVal sAttachmentPath As Object)
@@ -1152,7 +1152,7 @@ Public Class HSPI
                             If striplen > 0 Then
                                 striplen = striplen + 4
                                 Dim endlen As Integer = InStrRev(s1, vbCrLf, s1.Length - 2)
-                                Dim filepath As String = My.Application.Info.DirectoryPath & "\HTML\Cache\" & Path.GetFileName(fpath)
+                                Dim filepath As String = My.Application.Info.DirectoryPath & "\html\Cache\" & Path.GetFileName(fpath)
                                 sTemp = filepath & "," & fpath
 
 

@@ -199,12 +199,13 @@ Public Class HSPI
         Return Regex.Replace(s, "<[^>]*>", "")
     End Function
 
-    ' The zones page: form field zone with minutes runs a zone, settings ("savedpath,originalname") loads a zone file.
+    ' The zones page: zone with minutes (form or query) runs a zone, settings ("savedpath,originalname") loads a zone file.
     Public Function ControlSystemsAsp(ByVal request As Object, ByVal response As Object) As String
         Dim sPage As String = request.QueryString("Page")
         TraceLine("Page " & sPage)
         If sPage IsNot Nothing AndAlso UCase(sPage) <> UCase(sParent) Then Return "Unknown page " & sPage
-        If request.Form("zone") IsNot Nothing Then SetManualControl(request.Form("zone"), CInt(Val(request.Form("minutes"))))
+        Dim sZone As String = If(request.Form("zone"), request.QueryString("zone"))
+        If sZone IsNot Nothing Then SetManualControl(sZone, CInt(Val(If(request.Form("minutes"), request.QueryString("minutes")))))
         If request.Form("settings") IsNot Nothing Then LoadSettings(CStr(request.Form("settings")).Split(","c)(0))
         Dim sb As New Text.StringBuilder(CStr(frm.GetPageHeader(PageTitle, "", "", False, False, False, False, False)))
         sb.Append("<h1>" & PageTitle & "</h1><table><tr><th>Zone</th><th>Name</th><th>Area</th><th>State</th><th>Minutes left</th></tr>")

@@ -16,6 +16,12 @@ Module Program
     ' What Main printed, given these console lines and then the end of input.
     Function RunMain(ByVal ParamArray lines() As String) As String
         Console.SetIn(New StringReader(String.Join(vbLf, lines)))
-        Return Output(Sub() HSPI_MCSSPRINKLERSP.Main.Main({"server=127.0.0.1"}))
+        Return Output(Sub() Main.Main({"server=127.0.0.1"}))
+    End Function
+
+    ' The plug-in after a start that ran to the end of its input, still joined to that host.
+    Function Joined() As HSPI
+        RunMain()
+        Return Main.plugin
     End Function
 End Module
