@@ -51,10 +51,6 @@ Namespace HSCF.Communication.ScsServices.Client
             oHost = HomeSeerHost.Attach(oClient)
         End Sub
 
-        Public Sub Disconnect()
-            If oHost IsNot Nothing Then oHost.ShutDown()
-        End Sub
-
         Public ReadOnly Property ServiceProxy As T
             Get
                 Return TryCast(oHost, T)

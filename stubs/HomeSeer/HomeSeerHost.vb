@@ -141,7 +141,7 @@ Public Class HomeSeerHost
     End Function
 
     Private Function Answer(ByVal oAnswer As Object) As String
-        If TypeOf oAnswer Is String OrElse Not TypeOf oAnswer Is IEnumerable Then Return CStr(If(oAnswer, "").ToString)
+        If TypeOf oAnswer Is String OrElse Not TypeOf oAnswer Is IEnumerable Then Return If(oAnswer, "").ToString
         Return String.Join(", ", CType(oAnswer, IEnumerable).Cast(Of Object).Select(AddressOf Answer))
     End Function
 
