@@ -78,6 +78,7 @@ Public Class HSPI
                 Return pmethod.GetValue(Me, Nothing)
             End If
         Catch ex As Exception
+            Console.WriteLine("PluginPropertyGet " & ex.Message)
         End Try
     End Function
 
@@ -87,6 +88,7 @@ Public Class HSPI
             Dim pmethod As System.Reflection.PropertyInfo = ptype.GetProperty(proc)
             pmethod.SetValue(Me, value, Nothing)
         Catch ex As Exception
+            Console.WriteLine("PluginPropertySet " & ex.Message)
         End Try
     End Sub
 
@@ -119,11 +121,13 @@ Public Class HSPI
             Util.hs.ShutDown()
             Exit Sub
         End If
+        On Error GoTo 0
         If File.Exists(My.Application.Info.DirectoryPath & "\mcsSprinklers_2009.dll") Then
             omcsXAP = New MCSSPRINKLERS_2009.HSPI
         Else
             omcsXAP = CreateObject("hspi_mcsSprinklers.hspi")
         End If
+        On Error Resume Next
         omcsXAP.Parent("MCSSPRINKLERSP")
         omcsXAP.RegisterCallback(frm)
         ReInterface()
@@ -386,6 +390,7 @@ Public Class HSPI
             End If
         Catch ex As Exception
             Console.WriteLine("InitIO Register Error " & ex.Message)
+            Return "InitIO Register Error " & ex.Message
         End Try
         oStatus = omcsXAP.InitIO(0)
         Console.WriteLine("InitIO Status is " & oStatus)
@@ -680,7 +685,9 @@ Public Class HSPI
             Dim oMisc As Object
             Dim PED As HomeSeerAPI.PlugExtraData.clsPlugExtraData = dv.PlugExtraData_Get(Util.hs)
             oMisc = Nothing
-            oMisc = PED.GetNamed("IOMisc")
+            If PED IsNot Nothing Then
+                oMisc = PED.GetNamed("IOMisc")
+            End If
             If oMisc Is Nothing Then
                 Return ""
             End If
@@ -774,6 +781,7 @@ Public Class HSPI
             .page_title = oLink.page_Title
             .plugInName = "MCSSPRINKLERSP"
         End With
+        Util.hs.RegisterHelpLink(wpd)
         Util.hs.RegisterPage(oLink.link, "MCSSPRINKLERSP", "")
     End Sub
 
@@ -1161,12 +1169,15 @@ Public Class HSPI
                                 End If
                                 Dim Stream As New FileStream(filepath, FileMode.Create)
                                 Dim writer As New BinaryWriter(Stream)
-                                Dim t() As Byte = System.Text.Encoding.Default.GetBytes(s1.Substring(striplen - 1, endlen - striplen))
-                                writer.Write(t)
-                                writer.Close()
-                                writer.Dispose()
-                                Stream.Close()
-                                Stream.Dispose()
+                                Try
+                                    Dim t() As Byte = System.Text.Encoding.Default.GetBytes(s1.Substring(striplen - 1, endlen - striplen))
+                                    writer.Write(t)
+                                Finally
+                                    writer.Close()
+                                    writer.Dispose()
+                                    Stream.Close()
+                                    Stream.Dispose()
+                                End Try
                                 writer = Nothing
                                 Stream = Nothing
 

@@ -105,6 +105,7 @@ Namespace HomeSeerAPI
         Function Sunset() As String
         Sub SendEmail(ByVal sTo As String, ByVal sCc As String, ByVal sBcc As String, ByVal sServer As String, ByVal sSubject As String, ByVal sBody As String, ByVal sAttachments As String)
         Function RegisterPage(ByVal pageName As String, ByVal plugInName As String, ByVal instance As String) As String
+        Sub RegisterHelpLink(ByVal wpd As WebPageDesc)
         Function GetPageHeader(ByVal title As String, ByVal head As String, ByVal meta As String, ByVal onLoad As String, ByVal b1 As Boolean, ByVal b2 As Boolean, ByVal b3 As Boolean, ByVal b4 As Boolean, ByVal b5 As Boolean) As String
     End Interface
 

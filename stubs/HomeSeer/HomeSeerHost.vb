@@ -54,13 +54,15 @@ Public Class HomeSeerHost
 
     Private Sub RunConsole()
         Try
-            Console.WriteLine("InitIO: " & plugin.InitIO(""))
-            Dim sLine As String = Console.In.ReadLine()
+            ' As HomeSeer does, a plug-in whose InitIO answers an error is not run.
+            Dim sInit As String = plugin.InitIO("")
+            Console.WriteLine("InitIO: " & sInit)
+            Dim sLine As String = If(sInit = "", Console.In.ReadLine(), Nothing)
             Do While sLine IsNot Nothing AndAlso sLine.Trim <> "quit"
                 If sLine.Trim <> "" Then Console.WriteLine(RunCommand(sLine.Trim))
                 sLine = Console.In.ReadLine()
             Loop
-            plugin.ShutdownIO()
+            If sInit = "" Then plugin.ShutdownIO()
         Catch ex As Exception
             Console.WriteLine("Host: " & ex.Message)
         End Try
@@ -293,6 +295,10 @@ Public Class HomeSeerHost
         Register("RegisterPage " & pageName & " " & plugInName)
         Return ""
     End Function
+
+    Public Sub RegisterHelpLink(ByVal wpd As WebPageDesc) Implements IHSApplication.RegisterHelpLink
+        Register("RegisterHelpLink " & wpd.plugInName & " " & wpd.link & " " & wpd.linktext & " " & wpd.page_title)
+    End Sub
 
     Public Function GetPageHeader(ByVal title As String, ByVal head As String, ByVal meta As String, ByVal onLoad As String, ByVal b1 As Boolean, ByVal b2 As Boolean, ByVal b3 As Boolean, ByVal b4 As Boolean, ByVal b5 As Boolean) As String Implements IHSApplication.GetPageHeader
         Return "<html><head><title>" & title & "</title><link rel=""stylesheet"" href=""/css/hs.css""></head><body>"

@@ -44,6 +44,9 @@ Public Class CallbackTests
         Dim iPump As Integer = Util.hs.NewDeviceRef("Pump")
         p.DeviceVSP_Add(iPump, "OFF", 0, HomeSeerAPI.ePairStatusControl.Both, True)
         p.DeviceVSP_Add(iPump, "ON", 100, HomeSeerAPI.ePairStatusControl.Both, True)
+        Dim dvPump As Scheduler.Classes.DeviceClass = Util.hs.GetDeviceByRef(iPump)
+        dvPump.PlugExtraData_Set(Nothing) = Nothing
+        Assert.Equal("", p.Device_IOMisc(dvPump))
         For Each iDevice As Integer In {iRef, iPump}
             Assert.Equal({0.0, 100.0}, CType(p.CAPIGetControl(iDevice), HomeSeerAPI.CAPI.CAPIControl()).Select(Function(c) c.ControlValue))
         Next
