@@ -111,13 +111,12 @@ Public Class HSPI
 
     Public Sub RegisterCallback(ByVal frm As Object)
         On Error Resume Next
-        Dim iShell As Integer
         Dim sProcessName As String
         If File.Exists(My.Application.Info.DirectoryPath & "\~update") Then
             RenameDLL(My.Application.Info.DirectoryPath & "\")
             sProcessName = Process.GetCurrentProcess().ProcessName
             Util.hs.WriteLog("MCSSPRINKLERSP", "Attempting to Shutdown and Restart Homeseer for Beta Update")
-            iShell = Shell(My.Application.Info.DirectoryPath & "\RESTART.exe " & sProcessName, AppWinStyle.MinimizedFocus, False, -1)
+            Shell(My.Application.Info.DirectoryPath & "\RESTART.exe " & sProcessName, AppWinStyle.MinimizedFocus, False, -1)
             Util.hs.ShutDown()
             Exit Sub
         End If
@@ -242,8 +241,7 @@ Public Class HSPI
     End Function
 
     Public Function AccessLevel() As Integer Implements HomeSeerAPI.IPlugInAPI.AccessLevel
-        Dim rval As Integer = 1
-        Return rval
+        Return 1
     End Function
 
     Public ReadOnly Property HSCOMPort As Boolean Implements HomeSeerAPI.IPlugInAPI.HSCOMPort
@@ -305,10 +303,9 @@ Public Class HSPI
     End Sub
 
     Public Function InitX10(ByRef port As Integer) As String
-        Dim sEmpty As String = ""
         On Error Resume Next
         InitX10 = omcsXAP.InitX10(port)
-        InitX10 = sEmpty
+        InitX10 = ""
     End Function
 
     Public Sub Exec(ByRef dv As Object, ByRef housecode As String, ByRef devicecode As String, ByRef command As Short, ByRef brightness As Short, ByRef data1 As Short, ByRef data2 As Short)
@@ -433,8 +430,7 @@ Public Class HSPI
         Try
             Dim iRef As Integer = Util.hs.DeviceExistsCode(sDC)
             If iRef > -1 Then
-                Dim iValue As Integer = Util.hs.DeviceValue(iRef)
-                Return iValue
+                Return Util.hs.DeviceValue(iRef)
             End If
             Return 17
         Catch ex As Exception
@@ -454,7 +450,6 @@ Public Class HSPI
                 Dim PED As HomeSeerAPI.PlugExtraData.clsPlugExtraData = dv.PlugExtraData_Get(Util.hs)
                 If PED IsNot Nothing Then
                     Dim oValue As Object = PED.GetNamed("Value")
-                    oValue = PED.GetNamed("Value")
                     If oValue Is Nothing Then
                         Console.WriteLine("DeviceValue PED Object = 0")
                         Return 0
@@ -501,8 +496,7 @@ Public Class HSPI
                 Util.hs.SetDeviceValueByRef(iRef, iValue, True)
                 Return
             End If
-            Dim PED As HomeSeerAPI.PlugExtraData.clsPlugExtraData = Nothing
-            PED = dv.PlugExtraData_Get(Util.hs)
+            Dim PED As HomeSeerAPI.PlugExtraData.clsPlugExtraData = dv.PlugExtraData_Get(Util.hs)
             If PED IsNot Nothing Then
                 PED.RemoveNamed("Value")
                 PED.AddNamed("Value", iValue)
@@ -865,13 +859,11 @@ Public Class HSPI
     End Property
 
     Public Function ConfigDevice2(ByRef dv As Object) As String
-        Dim sResult As String = ""
-        Return sResult
+        Return ""
     End Function
 
     Public Function ConfigDevicePost(ByRef pp() As Object, ByRef DState As String, ByRef dv As Object) As Boolean
-        Dim bResult As Boolean = False
-        Return bResult
+        Return False
     End Function
 
     Public Function SupportsConfigDevice() As Boolean Implements HomeSeerAPI.IPlugInAPI.SupportsConfigDevice
@@ -895,13 +887,11 @@ Public Class HSPI
     End Property
 
     Public Function ConditionUI(ByRef cond_num As Short) As String
-        Dim sResult As String = ""
-        Return sResult
+        Return ""
     End Function
 
     Public Function ConditionUIFormat(ByRef cond_str As String) As String
-        Dim sResult As String = ""
-        Return sResult
+        Return ""
     End Function
 
     Public Function ConditionCheck(ByRef cond_str As String) As Boolean
@@ -1013,7 +1003,7 @@ Public Class HSPI
 
     Public ReadOnly Property HasTriggers() As Boolean Implements HomeSeerAPI.IPlugInAPI.HasTriggers
         Get
-            Return 0
+            Return False
         End Get
     End Property
 
@@ -1049,7 +1039,7 @@ Public Class HSPI
 
     Public ReadOnly Property TriggerConfigured(ByVal TrigInfo As HomeSeerAPI.IPlugInAPI.strTrigActInfo) As Boolean Implements HomeSeerAPI.IPlugInAPI.TriggerConfigured
         Get
-            Return Nothing
+            Return False
         End Get
     End Property
 
