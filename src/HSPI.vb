@@ -21,7 +21,7 @@ Public Class HSPI
 
     Dim AlreadyDisplayedError As Boolean ' TRUE if message box has been displayed already
 
-    Public omcsXAP As Object = Nothing 'this will be the mcsSprinklers instance to which calls are made.
+    Public omcsSprinklers As Object = Nothing 'this will be the mcsSprinklers instance to which calls are made.
 #Region "Constants from controlsystems"
     ' Used to determine what type of devices/SSM on the HSI will be used.
     Const CA_X10 As Short = &H1S         ' device interface type is X10
@@ -70,12 +70,12 @@ Public Class HSPI
     Function PluginPropertyGet(ByVal proc As String, ByVal parms() As Object) As Object Implements HomeSeerAPI.IPlugInAPI.PluginPropertyGet
         Try
             Dim ptype As Type = [GetType]()
-            Dim pmethod As System.Reflection.PropertyInfo = ptype.GetProperty(proc)
-            If pmethod Is Nothing Then
+            Dim pproperty As System.Reflection.PropertyInfo = ptype.GetProperty(proc)
+            If pproperty Is Nothing Then
                 Return Nothing
             Else
 
-                Return pmethod.GetValue(Me, Nothing)
+                Return pproperty.GetValue(Me, Nothing)
             End If
         Catch ex As Exception
             Console.WriteLine("PluginPropertyGet " & ex.Message)
@@ -85,8 +85,8 @@ Public Class HSPI
     Sub PluginPropertySet(ByVal proc As String, ByVal value As Object) Implements HomeSeerAPI.IPlugInAPI.PluginPropertySet
         Try
             Dim ptype As Type = [GetType]()
-            Dim pmethod As System.Reflection.PropertyInfo = ptype.GetProperty(proc)
-            pmethod.SetValue(Me, value, Nothing)
+            Dim pproperty As System.Reflection.PropertyInfo = ptype.GetProperty(proc)
+            pproperty.SetValue(Me, value, Nothing)
         Catch ex As Exception
             Console.WriteLine("PluginPropertySet " & ex.Message)
         End Try
@@ -122,15 +122,15 @@ Public Class HSPI
         End If
         On Error GoTo 0
         If File.Exists(My.Application.Info.DirectoryPath & "\mcsSprinklers_2009.dll") Then
-            omcsXAP = New MCSSPRINKLERS_2009.HSPI
+            omcsSprinklers = New MCSSPRINKLERS_2009.HSPI
         Else
-            omcsXAP = CreateObject("hspi_mcsSprinklers.hspi")
+            omcsSprinklers = CreateObject("hspi_mcsSprinklers.hspi")
         End If
         On Error Resume Next
-        omcsXAP.Parent("MCSSPRINKLERSP")
-        omcsXAP.RegisterCallback(frm)
+        omcsSprinklers.Parent("MCSSPRINKLERSP")
+        omcsSprinklers.RegisterCallback(frm)
         ReInterface()
-        page_title = omcsXAP.PageTitle
+        page_title = omcsSprinklers.PageTitle
         Err.Clear()
     End Sub
 
@@ -287,7 +287,7 @@ Public Class HSPI
                 Else
                     iCommand = 3
                 End If
-                omcsXAP.SetIO(Nothing, sHouse, sDevice, iCommand, 0S, 0S, 0S)
+                omcsSprinklers.SetIO(Nothing, sHouse, sDevice, iCommand, 0S, 0S, 0S)
             Next
         Catch ex As Exception
             Util.hs.WriteLog("MCSSPRINKLERSP", "SetIOMulti " & ex.Message)
@@ -295,33 +295,33 @@ Public Class HSPI
     End Sub
 
     Public Sub HSEvent(ByVal EventType As HomeSeerAPI.Enums.HSEvent, ByVal oparms() As Object) Implements HomeSeerAPI.IPlugInAPI.HSEvent
-        omcsXAP.HSEvent(oparms)
+        omcsSprinklers.HSEvent(oparms)
     End Sub
 
     Public Sub ShutDownX10()
-        omcsXAP.shutdownX10()
+        omcsSprinklers.shutdownX10()
     End Sub
 
     Public Function InitX10(ByRef port As Integer) As String
         On Error Resume Next
-        InitX10 = omcsXAP.InitX10(port)
+        InitX10 = omcsSprinklers.InitX10(port)
         InitX10 = ""
     End Function
 
     Public Sub Exec(ByRef dv As Object, ByRef housecode As String, ByRef devicecode As String, ByRef command As Short, ByRef brightness As Short, ByRef data1 As Short, ByRef data2 As Short)
-        omcsXAP.Exec(dv, housecode, devicecode, command, brightness, data1, data2)
+        omcsSprinklers.Exec(dv, housecode, devicecode, command, brightness, data1, data2)
     End Sub
 
     Public Sub ExecWait(ByRef dv As Object, ByRef housecode As String, ByRef devicecode As String, ByRef command As Short, ByRef brightness As Short, ByRef data1 As Short, ByRef data2 As Short)
-        omcsXAP.ExecWait(dv, housecode, devicecode, command, brightness, data1, data2)
+        omcsSprinklers.ExecWait(dv, housecode, devicecode, command, brightness, data1, data2)
     End Sub
 
     Public Function InitIR(ByRef port As Integer) As String
-        Return omcsXAP.InitIR(port)
+        Return omcsSprinklers.InitIR(port)
     End Function
 
     Public Sub ShutDownIR()
-        omcsXAP.ShutDownIR()
+        omcsSprinklers.ShutDownIR()
     End Sub
 
     Public ReadOnly Property SupportsIR2 As Boolean
@@ -332,56 +332,56 @@ Public Class HSPI
 
     Public ReadOnly Property MaxKeys As Short
         Get
-            Return omcsXAP.MaxKeys
+            Return omcsSprinklers.MaxKeys
         End Get
     End Property
 
     Public ReadOnly Property MaxDevices As Short
         Get
-            Return omcsXAP.MaxDevices
+            Return omcsSprinklers.MaxDevices
         End Get
     End Property
 
     Public ReadOnly Property SupportsIRMatch As Boolean
         Get
-            Return omcsXAP.SupportsIRMatch
+            Return omcsSprinklers.SupportsIRMatch
         End Get
     End Property
 
     Public ReadOnly Property MaxZones As Short
         Get
-            Return omcsXAP.MaxZones
+            Return omcsSprinklers.MaxZones
         End Get
     End Property
 
     Public Function IsMatchable(ByRef loc As Integer) As Boolean
-        Return omcsXAP.IsMatchable(loc)
+        Return omcsSprinklers.IsMatchable(loc)
     End Function
 
     Public Function KeyColor(ByRef loc As Integer) As Integer
-        Return omcsXAP.KeyColor(loc)
+        Return omcsSprinklers.KeyColor(loc)
     End Function
 
     Public Function KeyLearnable(ByRef loc As Integer) As Boolean
-        Return omcsXAP.KeyLearnable(loc)
+        Return omcsSprinklers.KeyLearnable(loc)
     End Function
 
     Public Sub SetZone(ByRef zone As Integer)
-        omcsXAP.SetZone(zone)
+        omcsSprinklers.SetZone(zone)
     End Sub
 
     Public Sub PlayIR(ByRef loc As Integer)
-        omcsXAP.PlayIR(loc)
+        omcsSprinklers.PlayIR(loc)
     End Sub
 
     Public Sub LearnIR2(ByRef loc As Integer)
-        omcsXAP.LearnIR2(loc)
+        omcsSprinklers.LearnIR2(loc)
     End Sub
 
     Public Function InitIO(ByVal port As String) As String Implements HomeSeerAPI.IPlugInAPI.InitIO
         Dim oStatus As Object
         Try
-            If omcsXAP Is Nothing Then
+            If omcsSprinklers Is Nothing Then
                 UpdateCSS()
                 Main.plugin.RegisterCallback(Me)
             End If
@@ -389,13 +389,13 @@ Public Class HSPI
             Console.WriteLine("InitIO Register Error " & ex.Message)
             Return "InitIO Register Error " & ex.Message
         End Try
-        oStatus = omcsXAP.InitIO(0)
+        oStatus = omcsSprinklers.InitIO(0)
         Console.WriteLine("InitIO Status is " & oStatus)
         Return oStatus
     End Function
 
     Public Sub ShutdownIO() Implements HomeSeerAPI.IPlugInAPI.ShutdownIO
-        omcsXAP.ShutdownIO()
+        omcsSprinklers.ShutdownIO()
     End Sub
 
     Public Sub SpeakIn(ByVal device As Integer, ByVal txt As String, ByVal w As Boolean, ByVal host As String) Implements HomeSeerAPI.IPlugInAPI.SpeakIn
@@ -908,15 +908,15 @@ Public Class HSPI
     End Property
 
     Public Function TriggerUI(ByRef trig_str As String) As String
-        Return omcsXAP.TriggerUI(trig_str)
+        Return omcsSprinklers.TriggerUI(trig_str)
     End Function
 
     Public Function TriggerUIFormat(ByRef trig As String) As String
-        Return omcsXAP.TriggerUIFormat(trig)
+        Return omcsSprinklers.TriggerUIFormat(trig)
     End Function
 
     Public Function ValidateTriggerUI(ByRef trigstr As String) As String
-        Return omcsXAP.ValidateTriggerUI(trigstr)
+        Return omcsSprinklers.ValidateTriggerUI(trigstr)
     End Function
 
     Public Function ActionCount() As Integer Implements HomeSeerAPI.IPlugInAPI.ActionCount
@@ -971,19 +971,19 @@ Public Class HSPI
     End Property
 
     Public Function ActionUI(ByRef action_str As String) As String
-        Return omcsXAP.ActionUI(action_str)
+        Return omcsSprinklers.ActionUI(action_str)
     End Function
 
     Public Function ActionUIFormat(ByRef action As String) As String
-        Return omcsXAP.ActionUIFormat(action)
+        Return omcsSprinklers.ActionUIFormat(action)
     End Function
 
     Public Function ValidateActionUI(ByRef actionstr As String) As String
-        Return omcsXAP.ValidateActionUI(actionstr)
+        Return omcsSprinklers.ValidateActionUI(actionstr)
     End Function
 
     Public Sub TriggerAction(ByRef actionstr As String)
-        omcsXAP.TriggerAction(actionstr)
+        omcsSprinklers.TriggerAction(actionstr)
     End Sub
 
     Public Property Condition(ByVal TrigInfo As HomeSeerAPI.IPlugInAPI.strTrigActInfo) As Boolean Implements HomeSeerAPI.IPlugInAPI.Condition
@@ -1065,7 +1065,7 @@ Public Class HSPI
 
 #Region "Menu Handling"
     Public Sub SelectMenu(ByRef menu_name As String)
-        omcsXAP.SelectMenu(menu_name)
+        omcsSprinklers.SelectMenu(menu_name)
     End Sub
 
     Public ReadOnly Property SupportsExtendedButtons As Boolean
@@ -1074,14 +1074,14 @@ Public Class HSPI
         End Get
     End Property
     Public Sub ButtonPressEx(ByRef button_name As String, ByRef dv As Object)
-        omcsXAP.ButtonPressEx(button_name, dv)
+        omcsSprinklers.ButtonPressEx(button_name, dv)
     End Sub
 
     Public Function GenPage(link As String) As String Implements HomeSeerAPI.IPlugInAPI.GenPage
         Console.WriteLine("Genpage " & link)
         Dim oRequest As Request = New Request
         oRequest.AddQueryStringData("Page=" & link.Substring(1) & "&")
-        Return omcsXAP.ControlSystemsAsp(oRequest, Nothing)
+        Return omcsSprinklers.ControlSystemsAsp(oRequest, Nothing)
     End Function
     Public Function PagePut(ByVal data As String) As String Implements HomeSeerAPI.IPlugInAPI.PagePut
         Console.WriteLine("PagePut " & Left(data, 70))
@@ -1097,25 +1097,25 @@ Public Class HSPI
             oRequest.AddPostData(data & "&")
         End If
 
-        Return omcsXAP.ControlSystemsAsp(oRequest, Nothing)
+        Return omcsSprinklers.ControlSystemsAsp(oRequest, Nothing)
     End Function
     Private Function MultiLinePost(ByVal Data As String) As String
         'Handles files
 
-        Dim splitstings() As String
-        Dim findex, f1, f2, fname, striplen As Integer
+        Dim splitstrings() As String
+        Dim findex, f1, f2, valuelen, striplen As Integer
         Dim fpath, sname As String
 
         f1 = InStr(Data, vbCr)
 
-        Dim stp As String = Data.Substring(0, f1)
-        splitstings = Split(Data, stp)
+        Dim boundary As String = Data.Substring(0, f1)
+        splitstrings = Split(Data, boundary)
 
         Dim sPost As New StringBuilder
         Dim sTemp As String
-        Console.WriteLine(splitstings.Length.ToString & " " & stp)
-        For findex = 1 To splitstings.Length - 1
-            Dim s1 As String = splitstings(findex)
+        Console.WriteLine(splitstrings.Length.ToString & " " & boundary)
+        For findex = 1 To splitstrings.Length - 1
+            Dim s1 As String = splitstrings(findex)
             f2 = InStr(s1, "name=")
             fpath = ""
             If f2 > 0 Then
@@ -1135,9 +1135,9 @@ Public Class HSPI
 
                     If fpath = "" Then
                         f2 = InStrRev(s1, vbLf, s1.Length - 2)
-                        fname = s1.Length - f2 - 2
-                        If fname > 0 Then
-                            sTemp = s1.Substring(f2, fname)
+                        valuelen = s1.Length - f2 - 2
+                        If valuelen > 0 Then
+                            sTemp = s1.Substring(f2, valuelen)
                         Else
                             sTemp = ""
                         End If
@@ -1193,7 +1193,7 @@ Public Class HSPI
         Dim oRequest As Request = New Request
         oRequest.AddQueryStringData("Page=" & pageName & "&")
         oRequest.AddQueryStringData(queryString & "&")
-        Return omcsXAP.ControlSystemsAsp(oRequest, Nothing)
+        Return omcsSprinklers.ControlSystemsAsp(oRequest, Nothing)
     End Function
 
     Public Function PostBackProc(ByVal pageName As String, ByVal data As String, ByVal user As String, ByVal userRights As Integer) As String Implements HomeSeerAPI.IPlugInAPI.PostBackProc
@@ -1210,7 +1210,7 @@ Public Class HSPI
         Else
             oRequest.AddPostData(data & "&")
         End If
-        Return omcsXAP.ControlSystemsAsp(oRequest, Nothing)
+        Return omcsSprinklers.ControlSystemsAsp(oRequest, Nothing)
 
     End Function
 #End Region
@@ -1218,63 +1218,63 @@ Public Class HSPI
 #Region "Interface Specific Code"
 
     Public Function ControlSystemsAsp(ByRef RequestObject As Object, ByRef ResponseObject As Object) As String
-        Return omcsXAP.ControlSystemsAsp(RequestObject, ResponseObject)
+        Return omcsSprinklers.ControlSystemsAsp(RequestObject, ResponseObject)
     End Function
 
 
     Public WriteOnly Property Trace() As Short
         Set(ByVal value As Short)
-            omcsXAP.trace(value)
+            omcsSprinklers.trace(value)
         End Set
     End Property
     Public Sub ForceNewDay()
-        omcsXAP.ForceNewDay()
+        omcsSprinklers.ForceNewDay()
     End Sub
-    Public ReadOnly Property NextSprinklerZone(ByVal jArea As Short) As String
+    Public ReadOnly Property NextSprinklerZone(ByVal iArea As Short) As String
         Get
-            Return omcsXAP.NextSprinklerZone(jArea)
+            Return omcsSprinklers.NextSprinklerZone(iArea)
         End Get
     End Property
     Public ReadOnly Property CurrentSprinklerZone(ByVal iArea As Short) As String
         Get
-            Return omcsXAP.CurrentSprinklerZone(iArea)
+            Return omcsSprinklers.CurrentSprinklerZone(iArea)
 
         End Get
     End Property
     Public ReadOnly Property PreviousSprinklerZone(ByVal iArea As Short) As String
         Get
-            Return omcsXAP.PreviousSprinklerZone(iArea)
+            Return omcsSprinklers.PreviousSprinklerZone(iArea)
 
         End Get
     End Property
     Public Sub SetManualControl(ByRef sDCIn, ByRef iDuration)
-        omcsXAP.SetManualControl(sDCIn, iDuration)
+        omcsSprinklers.SetManualControl(sDCIn, iDuration)
     End Sub
     Public Function VideoAsp(ByRef RequestObject As Object, ByRef ResponseObject As Object) As String
-        Return omcsXAP.VideoAsp(RequestObject, ResponseObject)
+        Return omcsSprinklers.VideoAsp(RequestObject, ResponseObject)
     End Function
     Public Sub VREvent()
-        omcsXAP.VREvent()
+        omcsSprinklers.VREvent()
     End Sub
 
     Public Function ScheduledMinutes(ByRef sDC As String) As Long
-        Return omcsXAP.ScheduledMinutes2(sDC)
+        Return omcsSprinklers.ScheduledMinutes2(sDC)
 
     End Function
 
     Public Function RemainingMinutes(ByRef sDC As String) As Long
-        Return omcsXAP.RemainingMinutes2(sDC)
+        Return omcsSprinklers.RemainingMinutes2(sDC)
 
     End Function
     Public Function OverallStatus(ByRef bStripHTML As Boolean) As String
-        Return omcsXAP.OverallStatus(bStripHTML)
+        Return omcsSprinklers.OverallStatus(bStripHTML)
 
     End Function
     Public Function LoadSettings(ByRef sFile As String) As Boolean
-        Return omcsXAP.LoadSettings(sFile)
+        Return omcsSprinklers.LoadSettings(sFile)
     End Function
     Public Function RemoveHTML(ByRef s As String) As String
-        Return omcsXAP.RemoveHTML(s)
+        Return omcsSprinklers.RemoveHTML(s)
 
     End Function
 

@@ -56,9 +56,9 @@ Public Class CallbackTests
     Public Sub StartUpStylesPagesRenamesInterfacesAndListsNames()
         Dim sCss As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "html", "css", "hs.css")
         File.WriteAllText(sCss, "body { }")
-        Main.plugin.omcsXAP = Nothing
+        Main.plugin.omcsSprinklers = Nothing
         RunMain()
-        Main.plugin.omcsXAP = Nothing
+        Main.plugin.omcsSprinklers = Nothing
         Dim p As HSPI = Joined()
         Dim sStyles As String = File.ReadAllText(sCss)
         Assert.Equal(1, UBound(Split(sStyles, ".tableheader1")))

@@ -3,7 +3,7 @@ Public Class StartTests
     Public Sub StartJoinsHomeSeerAndEndsWithIt()
         Dim sOut As String = RunMain("quit")
         Assert.Contains("InitIO: " & vbLf, sOut.Replace(vbCr, ""))
-        Assert.IsType(Of MCSSPRINKLERS_2009.HSPI)(Main.plugin.omcsXAP)
+        Assert.IsType(Of MCSSPRINKLERS_2009.HSPI)(Main.plugin.omcsSprinklers)
         Assert.Contains("MCSSPRINKLERSP", Util.hs.GetPluginsList())
     End Sub
 
